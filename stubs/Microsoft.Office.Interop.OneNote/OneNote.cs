@@ -12,9 +12,9 @@ namespace Microsoft.Office.Interop.OneNote
 {
     public enum PublishFormat
     {
-        pfPDF = 3,
-        pfXPS = 4,
-        pfWord = 5
+        Pdf = 3,
+        Xps = 4,
+        Doc = 5
     }
 
     public interface IApplication
@@ -65,10 +65,6 @@ namespace Microsoft.Office.Interop.OneNote
         public void Publish(string bstrHierarchyID, string bstrTargetFilePath, PublishFormat pfPublishFormat)
         {
             string sPage = GetPagePath(bstrHierarchyID);
-            if (!Enum.IsDefined(typeof(PublishFormat), pfPublishFormat))
-            {
-                throw new ArgumentException("Unknown publish format " + (int)pfPublishFormat + ".");
-            }
             using (FileStream oTarget = new FileStream(bstrTargetFilePath, FileMode.Create))
             {
                 byte[] aHeader = System.Text.Encoding.ASCII.GetBytes(pfPublishFormat + Environment.NewLine);

@@ -14,7 +14,7 @@ namespace OneNoteHelperTests
             OneNoteRun oRun = new OneNoteRun();
             // The stand-in writes the publish format's name on the target's first line; any
             // -outfmt other than xps or doc gives PDF.
-            foreach (string[] saCase in new[] { new[] { "pdf", "pfPDF" }, new[] { "XPS", "pfXPS" }, new[] { "doc", "pfWord" }, new[] { "png", "pfPDF" } })
+            foreach (string[] saCase in new[] { new[] { "pdf", "Pdf" }, new[] { "XPS", "Xps" }, new[] { "doc", "Doc" }, new[] { "png", "Pdf" } })
             {
                 string sTarget = oRun.PathOf("page." + saCase[0]);
                 oRun.Run("-verb", "convert", "-src", oRun.m_sPage, "-outfmt", saCase[0], "-outfile", sTarget);
