@@ -61,7 +61,7 @@ namespace OneNoteHelperTests
             Assert.Equal(1, oRun.m_nExitCode);
             Assert.Matches(@"Attempt to Publish \('[^']*OneNoteHelper_\d+[/\\]page\.doc'\)", oRun.m_sLog);
             Assert.Matches(@"WordHelper: ProcessWordFile\(\): Attempt to process document file '[^']*OneNoteHelper_\d+[/\\]page\.doc'", oRun.m_sLog);
-            Assert.Contains("'Word.Application' instance creation failed!", oRun.m_sLog);
+            Assert.Matches(@"OpenNoRepairDialog\(\) succeed!.*\s.*\s.*WordDoc is not a COM object!.*\s.*ActivePrinter is restored.*\s.*WordQuit\(\) function succeed", oRun.m_sLog);
         }
     }
 }
