@@ -1,6 +1,7 @@
 Imports System.IO
 Imports Xunit
 
+<Collection("Default printer")>
 Public Class CommonTests
 
     <Fact>

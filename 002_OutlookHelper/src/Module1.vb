@@ -1,0 +1,22 @@
+Module Module1
+
+    ''' <summary>
+    ''' STA thread for the COM calls to Outlook.
+    ''' </summary>
+    <STAThread>
+    Sub Main()
+        Dim msgFile As New CMessageProcessor
+
+        If msgFile.MSGHelperLoadCMD() Then
+            If msgFile.m_sHelperAction = CCommon.m_sDOWNLOAD Then
+                msgFile.OLCloseHelperApp(msgFile.DownloadMSGFiles())
+            Else
+                msgFile.OLCloseHelperApp(msgFile.ProcessMSGFile())
+            End If
+        End If
+
+        ' Also reached after a successful run, with False.
+        msgFile.OLCloseHelperApp(False)
+    End Sub
+
+End Module
