@@ -1,4 +1,5 @@
 Imports System.IO
+Imports Xunit
 
 ''' <summary>
 ''' Starts a helper under Mono as the parent program does and hands back its exit code and log.
@@ -33,6 +34,18 @@ Public Class HelperRun
         If File.Exists(sLog) Then
             Log = File.ReadAllText(sLog)
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Exit code 1, and the steps in this order in the log, then the COM server released.
+    ''' </summary>
+    Public Sub AssertSteps(ByVal ParamArray saSteps() As String)
+        Assert.Equal(1, ExitCode)
+        Dim nPos As Integer = 0
+        For Each sStep As String In saSteps.Concat({"COM server object is released.", "CloseHelperApp( 'FAIL!' )"})
+            nPos = Log.IndexOf(sStep, nPos, StringComparison.Ordinal)
+            Assert.True(nPos >= 0, "'" & sStep & "' is missing or out of order in: " & Log)
+        Next
     End Sub
 
 End Class

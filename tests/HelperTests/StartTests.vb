@@ -35,7 +35,7 @@ Public Class StartTests
         Dim sFolder As String = NewDocument("a.doc")
         Dim oRun As New HelperRun("WordHelper.exe", sFolder & "log.htm", "-verb", sVerb, "-src", sFolder & "a.doc", "-spwd", "secret",
                                   "-prn", "Printer", "-outfmt", "pdf", "-outfile", sFolder & "a.pdf", "-log", sFolder & "log.htm")
-        AssertSteps(oRun, "'Word.Application' instance is created.", "MS Word 2016 found.", "OpenNoRepairDialog() succeed!",
+        oRun.AssertSteps("'Word.Application' instance is created.", "MS Word 2016 found.", "OpenNoRepairDialog() succeed!",
                     "'WordDoc is not a COM object!'", "WordApp.ActivePrinter is restored to", "WordQuit() function succeed.")
         Assert.DoesNotContain("FAIL in", oRun.Log)
         Assert.Contains("-spwd = '***'", oRun.Log)
@@ -48,7 +48,7 @@ Public Class StartTests
     Sub XLSJobStopsAfterTheOpen(ByVal sArgs As String)
         Dim sFolder As String = NewDocument("a.xls")
         Dim oRun As New HelperRun("XLSHelper.exe", sFolder & "log.htm", String.Format(sArgs, sFolder).Split(" "c))
-        AssertSteps(oRun, "'Excel.Application' instance is created.", "ExcelApp.ActivePrinter = ", "Attempt to open file",
+        oRun.AssertSteps("'Excel.Application' instance is created.", "ExcelApp.ActivePrinter = ", "Attempt to open file",
                     "ExcelQuit() function succeed.")
         Assert.DoesNotContain("ProcessExcelFile(): fail in", oRun.Log)
         Assert.DoesNotContain("file loading failed", oRun.Log)
@@ -63,7 +63,7 @@ Public Class StartTests
         Dim sFolder As String = NewDocument("a.pdf")
         Dim oRun As New HelperRun("AcrobatHelper.exe", sFolder & "log.htm", "-verb", sVerb, "-src", sFolder & "a.pdf", "-prn", "Printer",
                                   "-outfmt", "docx", "-outfile", sFolder & "a.docx", "-log", sFolder & "log.htm")
-        AssertSteps(oRun, "'AcroExch.App' instance is created.", "Attempt to CreateObject('AcroExch.AVDoc')", "Attempt to open file",
+        oRun.AssertSteps("'AcroExch.App' instance is created.", "Attempt to CreateObject('AcroExch.AVDoc')", "Attempt to open file",
                     "failed attempt in access to Acrobat document COM object!", "AcrobatQuit() function succeed.")
         Assert.DoesNotContain("fail in changing", oRun.Log)
         Assert.DoesNotContain("file loading failed", oRun.Log)
@@ -73,10 +73,10 @@ Public Class StartTests
     Sub MissingDocumentFailsAtTheOpen()
         Dim sFolder As String = HelperRun.NewFolder() & Path.DirectorySeparatorChar
         Dim oRun As New HelperRun("WordHelper.exe", sFolder & "log.htm", "-verb", "getinfo", "-src", sFolder & "a.doc", "-log", sFolder & "log.htm")
-        AssertSteps(oRun, "OpenNoRepairDialog() failed!", "Try use Open() method.", "file loading failed!",
+        oRun.AssertSteps("OpenNoRepairDialog() failed!", "Try use Open() method.", "file loading failed!",
                     "WordApp.ActivePrinter is restored to", "WordQuit() function succeed.")
         oRun = New HelperRun("XLSHelper.exe", sFolder & "log2.htm", "convert", sFolder & "a.xls", "pdf", "all", sFolder & "a.pdf", "1", sFolder & "log2.htm")
-        AssertSteps(oRun, "Attempt to open file", "file loading failed!", "ExcelQuit() function succeed.")
+        oRun.AssertSteps("Attempt to open file", "file loading failed!", "ExcelQuit() function succeed.")
     End Sub
 
     ''' <summary>
@@ -87,17 +87,5 @@ Public Class StartTests
         File.WriteAllText(sFolder & sName, "document")
         Return sFolder
     End Function
-
-    ''' <summary>
-    ''' Exit code 1, and the steps in this order in the log, then the COM server released.
-    ''' </summary>
-    Private Shared Sub AssertSteps(ByVal oRun As HelperRun, ByVal ParamArray saSteps() As String)
-        Assert.Equal(1, oRun.ExitCode)
-        Dim nPos As Integer = 0
-        For Each sStep As String In saSteps.Concat({"COM server object is released.", "CloseHelperApp( 'FAIL!' )"})
-            nPos = oRun.Log.IndexOf(sStep, nPos, StringComparison.Ordinal)
-            Assert.True(nPos >= 0, "'" & sStep & "' is missing or out of order in: " & oRun.Log)
-        Next
-    End Sub
 
 End Class
