@@ -20,7 +20,7 @@ namespace OneNoteHelper
         #region [ Os specific funcctions ]
         #region [ GetParent ]
         [DllImport("user32", CharSet = CharSet.Ansi, SetLastError = true, ExactSpelling = true)]
-        public static extern long GetParent(long hWnd);
+        public static extern IntPtr GetParent(IntPtr hWnd);
         #endregion
         #region [ ShowWindow ]
         public enum ShowWindowCommands
@@ -185,11 +185,11 @@ namespace OneNoteHelper
                 ((Microsoft.Office.Interop.OneNote.IApplication)m_OneNoteApp).NavigateTo(sNotePageToPublishID, "", true);
                 // checked() makes the cast throw on overflow; that exception, like any here, is
                 // only logged and publishing still goes ahead.
-                long lParentHWnd = GetParent(checked((long)((Microsoft.Office.Interop.OneNote.IApplication)m_OneNoteApp).Windows.CurrentWindow.WindowHandle));
-                long lHWnd = GetParent(lParentHWnd);
+                IntPtr lParentHWnd = GetParent((IntPtr)checked((long)((Microsoft.Office.Interop.OneNote.IApplication)m_OneNoteApp).Windows.CurrentWindow.WindowHandle));
+                IntPtr lHWnd = GetParent(lParentHWnd);
                 // The window handle is walked up two parent levels before hiding, so the top-level
                 // OneNote frame is hidden, not just the page pane. 0 is ShowWindowCommands.Hide.
-                ShowWindow((IntPtr)lHWnd, 0);
+                ShowWindow(lHWnd, 0);
             }
             catch (Exception exNavigateTo)
             {

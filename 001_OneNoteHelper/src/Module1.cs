@@ -16,9 +16,10 @@ namespace OneNoteHelper
             {
                 oneNoteFile.CloseHelperApp(oneNoteFile.ProcessOneNoteFile());
             }
-
-            // Also reached after a successful run, with false.
-            oneNoteFile.CloseHelperApp(false);
+            else
+            {
+                oneNoteFile.CloseHelperApp(false);
+            }
 
         }
     }

@@ -13,10 +13,9 @@ Module Module1
             Else
                 msgFile.OLCloseHelperApp(msgFile.ProcessMSGFile())
             End If
+        Else
+            msgFile.OLCloseHelperApp(False)
         End If
-
-        ' Also reached after a successful run, with False.
-        msgFile.OLCloseHelperApp(False)
     End Sub
 
 End Module

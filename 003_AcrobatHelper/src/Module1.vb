@@ -9,10 +9,9 @@ Module Module1
 
         If acrobatFile.AcrobatHelperLoadCMD() Then
             acrobatFile.CloseHelperApp(acrobatFile.ProcessAcrobatFile())
+        Else
+            acrobatFile.CloseHelperApp(False)
         End If
-
-        ' Also reached after a successful run, with False.
-        acrobatFile.CloseHelperApp(False)
     End Sub
 
 End Module

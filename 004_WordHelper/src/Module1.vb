@@ -9,10 +9,9 @@ Module Module1
 
         If wordFile.WordHelperLoadCMD() Then
             wordFile.CloseHelperApp(wordFile.ProcessWordFile())
+        Else
+            wordFile.CloseHelperApp(False)
         End If
-
-        ' Also reached after a successful run, with False.
-        wordFile.CloseHelperApp(False)
     End Sub
 
 End Module

@@ -9,10 +9,9 @@ Module Module1
 
         If xlsFile.XLSHelperLoadCMD() Then
             xlsFile.CloseHelperApp(xlsFile.ProcessExcelFile())
+        Else
+            xlsFile.CloseHelperApp(False)
         End If
-
-        ' Also reached after a successful run, with False.
-        xlsFile.CloseHelperApp(False)
     End Sub
 
 End Module
