@@ -172,6 +172,9 @@ Friend Class CAcrobatProcessor
         Catch ex As Exception
             ErrorMsgToLog("ProcessAcrobatFile(): 'AVDocument.GetPDDoc()' call failed! Exception message: '" _
                           & ex.Message & "'.")
+            ' Close(True) closes the document without saving it.
+            Doc.Close(True)
+            Marshal.FinalReleaseComObject(Doc)
             GoTo A80
         End Try
         Try
@@ -208,8 +211,11 @@ Friend Class CAcrobatProcessor
                 Case Else
                     ErrorMsgToLog("ProcessAcrobatFile() error: Invalid action name: '" & m_sHelperAction & "'!")
             End Select
-            ' The document is closed and released only when the chosen action returns without an
-            ' exception.
+        Catch ex As Exception
+            ErrorMsgToLog("ProcessAcrobatFile(): failed attempt in accessing to Acrobat document! Exception message: '" & ex.Message & "'.")
+        End Try
+        Try
+            ' The document is closed and released also when the chosen action throws.
             Doc.Close(True)
             Marshal.FinalReleaseComObject(Doc)
         Catch ex As Exception
@@ -310,9 +316,8 @@ A80:
             bDone = MoveFile(sWorkOutputFilePath, tmp)
             m_ProcessedPagesCounter += nPDFPages
         Else
-            ' On failure the target path is removed. With -overwrite, that path may hold a file
-            ' that already existed.
-            RemoveFile(tmp)
+            ' On failure the work file is removed; an existing file at the target stays.
+            RemoveFile(sWorkOutputFilePath)
             ErrorMsgToLog("ConvertAcrobatFile(): Document export attempt failed!'")
         End If
 
@@ -449,9 +454,9 @@ A80:
                     SpannedMsgToLog(" PrintAcrobatFile(): try call print()")
                     jsObj.print(pp)
                     SpannedMsgToLog(" PrintAcrobatFile(): print() succeed")
-                    ' Each call adds the range length times the copy count. For example, range 2-4
-                    ' with 3 copies adds 9.
-                    m_ProcessedPagesCounter += ((nTo - nFrom + 1) * m_nCopiesToPrint)
+                    ' Each call adds the range length times the copies of this pass: one per pass
+                    ' when collated. For example, range 2-4 with 3 copies adds 9 in all.
+                    m_ProcessedPagesCounter += ((nTo - nFrom + 1) * pp.NumCopies)
 
                     PrintTheDocument = True
                 Next i
