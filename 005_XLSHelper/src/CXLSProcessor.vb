@@ -52,6 +52,7 @@ Friend Class CXLSProcessor
     Public m_bCollatePrintedCopies As Boolean
     Public m_bPrintDefaultWSOnly As Boolean = False
     Public m_WSheetsRangeToPrint As CRangesCollection = New CRangesCollection
+    Public m_sWSheetsNamesToPrint As String = ""
     Public m_nWSZoom As Integer
     Public m_sOutputFMT As String
     Public m_sOutputFilePath As String
@@ -108,6 +109,7 @@ Friend Class CXLSProcessor
             Else
                 m_bPrintDefaultWSOnly = False
                 m_WSheetsRangeToPrint.Add(sWSName)
+                m_sWSheetsNamesToPrint = sWSName
             End If
             m_PagesRange.Add(sEnvVars.GetValue(7))
             Dim sZoom As String = sEnvVars.GetValue(8).ToString.ToLower
@@ -322,13 +324,13 @@ Friend Class CXLSProcessor
             Dim WSCounter As Integer = 0, nPrintCounter As Integer = 0
             ' WSCounter counts every worksheet, hidden ones included, so the numbers matched
             ' against m_WSheetsRangeToPrint are 1-based positions in Worksheets, not positions
-            ' among visible sheets.
+            ' among visible sheets. A sheet is also in range when its name, in any case, is listed.
             For Each wsheet In itfXLBook.Worksheets
                 WSCounter += 1
                 ' Only xlSheetVisible (-1) passes; hidden and very hidden sheets are skipped.
                 If wsheet.Visible <> xlSheetVisible Then
                     SpannedMsgToLog(" PrintExcelFile(): Worksheet #" & WSCounter & " is skiped because it is hidden")
-                ElseIf Not m_WSheetsRangeToPrint.IsItemInCollection(WSCounter) Then
+                ElseIf Not m_WSheetsRangeToPrint.IsItemInCollection(WSCounter) And Array.IndexOf(m_sWSheetsNamesToPrint.Split(","c), wsheet.Name.ToLower) < 0 Then
                     SpannedMsgToLog(" PrintExcelFile(): Worksheet #" & WSCounter & " is skiped because it is out of range")
                 Else
                     If PrintWorksheet(wsheet) Then
@@ -476,6 +478,9 @@ Friend Class CXLSProcessor
                 nOutFmt = 56 '// XlFileFormat.xlExcel8
             Case "xlsx"
                 nOutFmt = 51 '// XlFileFormat.xlOpenXMLWorkbook
+            Case Else
+                SpannedMsgToLog("  ExportExcelFile(): Unknown output format '" & m_sOutputFMT & "'!")
+                Return False
         End Select
         ' With overwrite off, the existing file stays and the export goes to the name
         ' CreateUnicueFileName returns.
