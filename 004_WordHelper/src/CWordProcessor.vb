@@ -170,7 +170,7 @@ Class CWordProcessor
     ''' </summary>
     Public Function GetMHTEncoding(ByVal sFile As String) As Integer
 
-        Dim sContent As String = System.IO.File.ReadAllText(sFile)
+        Dim sContent As String = System.IO.File.ReadAllText(sFile) & ControlChars.Cr
         Dim strchar As String = "charset="
         Dim nPos As Integer
         Dim saQoute() As Char = New Char() {""""c}
@@ -187,8 +187,7 @@ Class CWordProcessor
                 Exit While
             Else
                 sContent = sContent.Substring(nPos + strchar.Length)
-                ' If none of the terminators follows, IndexOfAny gives -1 and Substring throws
-                ' ArgumentOutOfRangeException out of this function.
+                ' A value at the very end of the file ends at the CR added after the content.
                 charset = sContent.Substring(0, sContent.IndexOfAny(sbQoutes))
                 charset = charset.Trim(saQoute)
                 Try
@@ -617,6 +616,12 @@ Class CWordProcessor
 
         Catch ex As Exception
             ErrorMsgToLog("ProcessWordFile(): failed attempt in accessing to Word document! Exception message: '" & ex.Message & "'.")
+            Try 'Closing the document that the failure left open.
+                WordDoc.Close(wdDoNotSaveChanges)
+                System.Runtime.InteropServices.Marshal.FinalReleaseComObject(WordDoc)
+            Catch exClose As Exception
+                ErrorMsgToLog("ProcessWordFile(): Word document closing failed! Exception message: '" & exClose.Message & "'.")
+            End Try
 
         End Try
 
@@ -823,7 +828,7 @@ EndSub:
                         ConvertWordFile = True
                         Dim nPages = WordDoc.ComputeStatistics(wdStatisticPages)
                         Dim oRang As CWordRange = oCurrentRang.IntersectionWith(New CWordRange(CStr(1), CStr(nPages)))
-                        m_ProcessedPagesCounter += oRang.Length()
+                        If Not IsNothing(oRang) Then m_ProcessedPagesCounter += oRang.Length()
                         SpannedMsgToLog(" ConvertWordFile(): ExportWordFile() succeed")
                     Else
                         ErrorMsgToLog(" ConvertWordFile(): ExportWordFile() failed!")
@@ -889,7 +894,7 @@ EndSub:
             bResult = True
         Catch ex As Exception
             ErrorMsgToLog("  ExportWordFile(): Document export attempt failed!' Exception message = '" & ex.Message & "'.")
-            Call RemoveFile(sOut)
+            Call RemoveFile(sActualOutFile)
             Return False
         End Try
 
