@@ -3,9 +3,7 @@
 using System;
 using System.Linq;
 using System.Runtime.InteropServices;
-using Microsoft.VisualBasic.CompilerServices;
 using Microsoft.Office.Interop.OneNote;
-using Microsoft.VisualBasic;
 
 #endregion
 
@@ -106,13 +104,13 @@ namespace OneNoteHelper
             string sOutputFMT = cmd.GetFeatureValue("-outfmt", "pdf").ToLower();
             // The format check ignores case because the value was lowered first; any value other
             // than "xps" or "doc" gives PDF.
-            if (Operators.CompareString(sOutputFMT, "xps", false) == 0)
+            if (sOutputFMT == "xps")
             {
                 m_OutputFMT = PublishFormat.XPS;
             }
             else
             {
-                if (Operators.CompareString(sOutputFMT, "doc", false) == 0)
+                if (sOutputFMT == "doc")
                 {
                     m_OutputFMT = PublishFormat.DOC;
                 }
@@ -151,7 +149,6 @@ namespace OneNoteHelper
             // To prevent m_sOutputFilePath from being changed by code below:
             string sOutputFilePath = this.m_sOutputFilePath;
 
-            functionReturnValue = false;
             SpannedMsgToLog("ProcessOneNoteFile(): Attempt to process document file '" + this.m_sDocFile + "'.");
             string sProccessableDocumentFile = GetProcessableDocumentFile(ref this.m_sDocFile);
             // Create the OneNote instance:
@@ -170,7 +167,7 @@ namespace OneNoteHelper
             try
             {
                 SpannedMsgToLog("ProcessOneNoteFile(): Attempt to OpenHierarchy ('" + m_sDocFile + "')");
-                ((Microsoft.Office.Interop.OneNote.IApplication)m_OneNoteApp).OpenHierarchy(sProccessableDocumentFile, string.Empty, out sNotePageToPublishID);
+                m_OneNoteApp.OpenHierarchy(sProccessableDocumentFile, string.Empty, out sNotePageToPublishID);
             }
             catch(Exception exOpenHierarchy)
             {
@@ -182,14 +179,14 @@ namespace OneNoteHelper
             try
             {
                 SpannedMsgToLog("ProcessOneNoteFile(): Attempt to call NavigateTo (...)");
-                ((Microsoft.Office.Interop.OneNote.IApplication)m_OneNoteApp).NavigateTo(sNotePageToPublishID, "", true);
+                m_OneNoteApp.NavigateTo(sNotePageToPublishID, "", true);
                 // checked() makes the cast throw on overflow; that exception, like any here, is
                 // only logged and publishing still goes ahead.
-                IntPtr lParentHWnd = GetParent((IntPtr)checked((long)((Microsoft.Office.Interop.OneNote.IApplication)m_OneNoteApp).Windows.CurrentWindow.WindowHandle));
+                IntPtr lParentHWnd = GetParent((IntPtr)checked((long)m_OneNoteApp.Windows.CurrentWindow.WindowHandle));
                 IntPtr lHWnd = GetParent(lParentHWnd);
                 // The window handle is walked up two parent levels before hiding, so the top-level
-                // OneNote frame is hidden, not just the page pane. 0 is ShowWindowCommands.Hide.
-                ShowWindow(lHWnd, 0);
+                // OneNote frame is hidden, not just the page pane.
+                ShowWindow(lHWnd, (int)ShowWindowCommands.Hide);
             }
             catch (Exception exNavigateTo)
             {
@@ -199,8 +196,7 @@ namespace OneNoteHelper
             // Create, clean-up and get target file name.
             string sOutputFileName = null;
 
-            string sProcAction = m_sHelperAction;
-            if (Operators.CompareString(sProcAction, m_sCONVERT, false) == 0)
+            if (m_sHelperAction == m_sCONVERT)
             {
                 #region [ CONVERT code ]
                 // With overwrite on, the existing target is deleted first, so the unique name
@@ -215,7 +211,7 @@ namespace OneNoteHelper
             }
             else
             {
-                if (Operators.CompareString(sProcAction, m_sPRINT, false) == 0)
+                if (m_sHelperAction == m_sPRINT)
                 {
                     #region [ PRINT code ]
                     // Printing always publishes as Word, whatever -outfmt said, because the
@@ -237,7 +233,7 @@ namespace OneNoteHelper
                 // fresh file.
                 RemoveFile(ref sOutputFileName);
                 SpannedMsgToLog("ProcessOneNoteFile(): Attempt to Publish ('" + sOutputFileName + "')");
-                ((Microsoft.Office.Interop.OneNote.IApplication)m_OneNoteApp).Publish(sNotePageToPublishID, sOutputFileName, (Microsoft.Office.Interop.OneNote.PublishFormat)m_OutputFMT);
+                m_OneNoteApp.Publish(sNotePageToPublishID, sOutputFileName, (Microsoft.Office.Interop.OneNote.PublishFormat)m_OutputFMT);
             }
             catch (Exception exPublish)
             {
@@ -249,15 +245,15 @@ namespace OneNoteHelper
             ReleaseCOMServerObject();
 
             // OneNote object is released, now execute an additional work, if needed:
-            if (Operators.CompareString(sProcAction, m_sCONVERT, false) == 0)
+            if (m_sHelperAction == m_sCONVERT)
             {
                 #region [ Move the target file to the needed directory ]
                 // If the verb is neither convert nor print, no file name is made, nothing is moved
                 // or printed, and false is returned.
-                functionReturnValue = Conversions.ToBoolean(MoveFile(ref sOutputFileName, ref sOutputFilePath));
+                functionReturnValue = MoveFile(ref sOutputFileName, ref sOutputFilePath);
                 #endregion
             }
-            else if (Operators.CompareString(sProcAction, m_sPRINT, false) == 0)
+            else if (m_sHelperAction == m_sPRINT)
             {
                 CWordProcessor wordFile = new CWordProcessor();
                 wordFile.SetLogFilePath(GetLogPath());
