@@ -1,12 +1,7 @@
 Imports System
 Imports Microsoft.Win32
 Imports System.IO
-Imports System.Environment
 Imports System.Runtime.InteropServices
-Imports System.String
-Imports System.Object
-Imports System.Char
-Imports System.Text.UTF32Encoding
 
 ''' <summary>
 ''' CLASS CAcrobatProcessor
@@ -66,8 +61,8 @@ Friend Class CAcrobatProcessor
         m_nCopiesToPrint = cmdParser.GetIntegerFeatureValue("-copies", 1)
         m_bCollatePrintedCopies = cmdParser.GetBooleanFeatureValue("-collate", True)
         m_nPrintAsImage = cmdParser.GetIntegerFeatureValue("-prnasimg", 0)
-        ' A default of 3 selects shrink, which matches the field's initial value.
-        m_nPagesHandling = CType(cmdParser.GetIntegerFeatureValue("-phandling", 3), PagesHandling)
+        ' The default, shrink, matches the field's initial value.
+        m_nPagesHandling = CType(cmdParser.GetIntegerFeatureValue("-phandling", PagesHandling.shrink), PagesHandling)
         m_bChooseTrayBySize = cmdParser.GetBooleanFeatureValue("-traybysize", True)
         m_bAutorotatePages = cmdParser.GetBooleanFeatureValue("-autorotate", True)
         m_bCenterPages = cmdParser.GetBooleanFeatureValue("-center", True)
@@ -98,7 +93,7 @@ Friend Class CAcrobatProcessor
         Dim App As Object = Nothing
         Dim Doc As Object = Nothing
         Dim nPDFPages As Integer
-        Dim WorkFile As Object = Nothing
+        Dim PDDoc As Object = Nothing
         Dim jsObj As Object = Nothing
         Dim bDone As Boolean = False
 
@@ -160,44 +155,40 @@ Friend Class CAcrobatProcessor
         Else
             ErrorMsgToLog("ProcessAcrobatFile(): failed attempt in access to Acrobat document COM object!")
             ' This jump skips Close, because the document is not a usable COM object.
-            GoTo A80
+            GoTo EndSub
         End If
-        WorkFile = Nothing 'PDFDoc
-        nPDFPages = 0
-        jsObj = Nothing
-
         Try
             SpannedMsgToLog("ProcessAcrobatFile(): Attempt to call 'AVDocument.GetPDDoc()'")
-            WorkFile = Doc.GetPDDoc()
+            PDDoc = Doc.GetPDDoc()
         Catch ex As Exception
             ErrorMsgToLog("ProcessAcrobatFile(): 'AVDocument.GetPDDoc()' call failed! Exception message: '" _
                           & ex.Message & "'.")
             ' Close(True) closes the document without saving it.
             Doc.Close(True)
             Marshal.FinalReleaseComObject(Doc)
-            GoTo A80
+            GoTo EndSub
         End Try
         Try
-            nPDFPages = WorkFile.GetNumPages() 'PDDocument.GetNumPages() 
+            nPDFPages = PDDoc.GetNumPages() 'PDDocument.GetNumPages() 
         Catch ex As Exception
             ErrorMsgToLog("ProcessAcrobatFile(): 'PDDocument.GetNumPages()' call failed! Exception message: '" _
                           & ex.Message & "'.")
             ' Close(True) closes the document without saving it.
             Doc.Close(True)
             Marshal.FinalReleaseComObject(Doc)
-            GoTo A80
+            GoTo EndSub
         End Try
 
         Try
             SpannedMsgToLog("ProcessAcrobatFile(): Attempt to get access to JavaScript automation.")
-            jsObj = WorkFile.GetJSObject()
+            jsObj = PDDoc.GetJSObject()
         Catch ex As Exception
             ErrorMsgToLog("ProcessAcrobatFile(): Attempt to get access to JavaScript automation failed! Exception message: '" _
                           & ex.Message & "'.")
             ' Close(True) closes the document without saving it.
             Doc.Close(True)
             Marshal.FinalReleaseComObject(Doc)
-            GoTo A80
+            GoTo EndSub
         End Try
 
         Try
@@ -223,7 +214,7 @@ Friend Class CAcrobatProcessor
         End Try
 
 ' Every path after the document opens ends here, so the server object is released once per run.
-A80:
+EndSub:
         '-----------------------------------------------------------------------
         '   Release Acrobat COM Server object
         '-----------------------------------------------------------------------
@@ -236,11 +227,9 @@ A80:
         Dim resultRange As CRange
 
         For i As Integer = 0 To nItems - 1
-            Dim temp As CRange = m_PagesRange.GeItem(i)
-            Dim range As New CRange(temp.m_nFirst, temp.m_nLast)
             ' Ranges are cut to 1..nPDFPages, and a range with no overlap yields Nothing and adds
             ' nothing. For a 10-page document, range 8-20 with 2 copies adds 6.
-            resultRange = range.IntersectionWith(New CRange(1, nPDFPages))
+            resultRange = m_PagesRange.GeItem(i).IntersectionWith(New CRange(1, nPDFPages))
             If Not IsNothing(resultRange) Then
                 m_ProcessedPagesCounter += (resultRange.Length * m_nCopiesToPrint)
             End If
@@ -286,13 +275,13 @@ A80:
                 sFileType = acrSaveAsHTML
         End Select
 
-        Dim tmp As String = m_sOutputFilePath
+        Dim sOutputFilePath As String = m_sOutputFilePath
         ' Without -overwrite, the target name is first made unique so an existing file is kept.
-        If m_bOwervriteExistingFile = False Then tmp = CreateUnicueFileName(tmp)
+        If m_bOwervriteExistingFile = False Then sOutputFilePath = CreateUnicueFileName(sOutputFilePath)
         ' The export goes first to a unique file in the helper folder under the target's name. It
         ' is then moved to the target.
         Dim sWorkOutputFilePath As String = CreateUnicueFileName(CombinePath(GetHelperFolderPath,
-                                                                             GetFileNameExt(tmp)))
+                                                                             GetFileNameExt(sOutputFilePath)))
 
         Try
             ' With no conversion ID, SaveAs gets only the path.
@@ -313,7 +302,7 @@ A80:
                             & "' (" & GetFileLength(sWorkOutputFilePath).ToString & " bytes).")
             ' The overall result follows the move, not the export. The page counter grows even
             ' when the move fails.
-            bDone = MoveFile(sWorkOutputFilePath, tmp)
+            bDone = MoveFile(sWorkOutputFilePath, sOutputFilePath)
             m_ProcessedPagesCounter += nPDFPages
         Else
             ' On failure the work file is removed; an existing file at the target stays.
