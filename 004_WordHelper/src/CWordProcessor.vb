@@ -171,24 +171,24 @@ Class CWordProcessor
     Public Function GetMHTEncoding(ByVal sFile As String) As Integer
 
         Dim sContent As String = System.IO.File.ReadAllText(sFile) & ControlChars.Cr
-        Dim strchar As String = "charset="
+        Dim sCharsetKey As String = "charset="
         Dim nPos As Integer
         Dim saQoute() As Char = New Char() {""""c}
         ' A value ends at CR, comma, semicolon, '>' or ')', and surrounding double quotes are
         ' trimmed afterwards. For example, charset="utf-8"; gives utf-8.
-        Dim sbQoutes() As Char = New Char() {ControlChars.Cr, ","c, ";"c, ">"c, ")"c}
+        Dim saValueEnds() As Char = New Char() {ControlChars.Cr, ","c, ";"c, ">"c, ")"c}
         Dim charset As String
         Dim charsets As Hashtable = New Hashtable
         Dim nKey As Integer = 0
         While True
 
-            nPos = sContent.IndexOf(strchar)
+            nPos = sContent.IndexOf(sCharsetKey)
             If nPos < 0 Then
                 Exit While
             Else
-                sContent = sContent.Substring(nPos + strchar.Length)
+                sContent = sContent.Substring(nPos + sCharsetKey.Length)
                 ' A value at the very end of the file ends at the CR added after the content.
-                charset = sContent.Substring(0, sContent.IndexOfAny(sbQoutes))
+                charset = sContent.Substring(0, sContent.IndexOfAny(saValueEnds))
                 charset = charset.Trim(saQoute)
                 Try
                     ' Hashtable.Add throws on a key already present, and the catch skips it, so a
@@ -733,7 +733,7 @@ EndSub:
         Catch ex As Exception
             ErrorMsgToLog(" PrintWordFile(): Twips page size request failed! Exception message = '" & ex.Message & "'.")
             twipsPaperWidth = -1
-            twipsPaperWidth = -1
+            twipsPaperHeight = -1
         End Try
 
         Try
@@ -885,7 +885,7 @@ EndSub:
                     ' range "0" to "5" exports pages 1 to 5.
                     nStart = CMath.Maximum(1, nStart)
                     If -1 = nEnd Then
-                        nEnd = 999999.ToString()
+                        nEnd = 999999
                     End If
                     SpannedMsgToLog(" ExportWordFile(): try call ExportAsFixedFormat('" & sActualOutFile & "', " & iwdExportFormat & ", False ," & wdExportOptimizeForPrint & ", " & wdExportFromTo & ", " & nStart & ", " & nEnd & ", " & wdExportDocumentWithMarkup & ", True, True, " & wdExportCreateWordBookmarks & ", True, True, " & bIncludeDocProps & ")")
                     WordDoc.ExportAsFixedFormat(sActualOutFile, iwdExportFormat, False, wdExportOptimizeForPrint, wdExportFromTo, nStart, nEnd, wdExportDocumentContent, True, True, wdExportCreateWordBookmarks, True, True, bIncludeDocProps)
