@@ -51,32 +51,32 @@ Class CMessageProcessor : Inherits CCommon
 
     Public Function MSGHelperLoadCMD() As Boolean
         'create comman line parser
-        Dim WordCmdLine As New CCmdLineParser(System.Environment.GetCommandLineArgs)
+        Dim cmdParser As New CCmdLineParser(System.Environment.GetCommandLineArgs)
         'initialize log file
-        SetLogFilePath(WordCmdLine.GetFeatureValue("-log", "no"))
+        SetLogFilePath(cmdParser.GetFeatureValue("-log", "no"))
         SpannedMsgToLog("MSGHelperLoadCMD() begins")
-        SpannedMsgToLog("MSGHelperLoadCMD() command line:<br>" & vbCrLf & WordCmdLine.GetCommandLine)
-        SpannedMsgToLog("MSGHelperLoadCMD() parsed features list:<br>" & vbCrLf & WordCmdLine.GetFeaturesList)
+        SpannedMsgToLog("MSGHelperLoadCMD() command line:<br>" & vbCrLf & cmdParser.GetCommandLine)
+        SpannedMsgToLog("MSGHelperLoadCMD() parsed features list:<br>" & vbCrLf & cmdParser.GetFeaturesList)
         'initialize module attributes
         'Operation:printing, unpacking
-        m_sHelperAction = WordCmdLine.GetFeatureValue("-verb", "")
+        m_sHelperAction = cmdParser.GetFeatureValue("-verb", "")
         'input file name
-        m_sMSGFile = WordCmdLine.GetFeatureValue("-src", "")
+        m_sMSGFile = cmdParser.GetFeatureValue("-src", "")
         'output file folder
-        m_sOutFolder = WordCmdLine.GetFeatureValue("-outdir", "")
+        m_sOutFolder = cmdParser.GetFeatureValue("-outdir", "")
         'should be attachment is splitted by files
-        m_bSplitAttachment = WordCmdLine.GetBooleanFeatureValue("-att", False)
+        m_bSplitAttachment = cmdParser.GetBooleanFeatureValue("-att", False)
         'should into output message file be saved only unread messages from Outlook Inbox folder
-        m_bUnreadOnly = WordCmdLine.GetBooleanFeatureValue("-unread", True)
+        m_bUnreadOnly = cmdParser.GetBooleanFeatureValue("-unread", True)
         'get printer name
-        m_sPrinterName = WordCmdLine.GetFeatureValue("-prn", "")
+        m_sPrinterName = cmdParser.GetFeatureValue("-prn", "")
         'get copies count
-        m_nCopiesToPrint = WordCmdLine.GetIntegerFeatureValue("-copies", 1)
+        m_nCopiesToPrint = cmdParser.GetIntegerFeatureValue("-copies", 1)
         'should into output file be saved message header
-        Dim rc As String = WordCmdLine.GetFeatureValue("-getheader", "skip").ToLower
+        Dim sHeaderUsage As String = cmdParser.GetFeatureValue("-getheader", "skip").ToLower
         ' Values are matched case-insensitively. Anything else, including a missing option, means
         ' Skip.
-        Select Case rc
+        Select Case sHeaderUsage
             Case "totxt"
                 m_nMSGHeader = HeaderUsage.SaveToTXTFile
             Case "tomsg"
@@ -85,9 +85,9 @@ Class CMessageProcessor : Inherits CCommon
                 m_nMSGHeader = HeaderUsage.Skip
         End Select
         'get output format
-        m_sOutputFMT = WordCmdLine.GetFeatureValue("-outfmt", "doc")
+        m_sOutputFMT = cmdParser.GetFeatureValue("-outfmt", "doc")
         'should be updated fields flag
-        m_bUpdateFields = WordCmdLine.GetBooleanFeatureValue("-updatefields", False)
+        m_bUpdateFields = cmdParser.GetBooleanFeatureValue("-updatefields", False)
 
         SpannedMsgToLog("MSGHelperLoadCMD() succeed")
         ' Returns True for any command line. Values are not checked here.
@@ -163,21 +163,21 @@ Class CMessageProcessor : Inherits CCommon
         Dim sMHT As String = CombinePath(GetHelperFolderPath, GetFileName(sOutDOC) & ".mht")
         Dim rc As Boolean = False
         If MSG2MHT(msg, sMHT) Then
-            Dim nWord As New CWordProcessor
-            nWord.SetLogFilePath(GetLogPath)
-            nWord.m_sHelperAction = m_sCONVERT
-            nWord.m_sDocFile = sMHT
-            nWord.m_sPassword = ""
-            nWord.m_PagesRange.Add("all")
-            nWord.m_sMailHeader = sMailHeader
-            nWord.m_sOutputFilePath = sOutDOC
-            nWord.m_bOwervriteExistingFile = True
-            nWord.m_OutputFMT = CWordProcessor.FileFormat.Doc
-            nWord.m_bUpdateFields = m_bUpdateFields
-            rc = nWord.ProcessWordFile
-            nWord.Clean()
+            Dim wordFile As New CWordProcessor
+            wordFile.SetLogFilePath(GetLogPath)
+            wordFile.m_sHelperAction = m_sCONVERT
+            wordFile.m_sDocFile = sMHT
+            wordFile.m_sPassword = ""
+            wordFile.m_PagesRange.Add("all")
+            wordFile.m_sMailHeader = sMailHeader
+            wordFile.m_sOutputFilePath = sOutDOC
+            wordFile.m_bOwervriteExistingFile = True
+            wordFile.m_OutputFMT = CWordProcessor.FileFormat.Doc
+            wordFile.m_bUpdateFields = m_bUpdateFields
+            rc = wordFile.ProcessWordFile
+            wordFile.Clean()
             ' The page count is taken over from the Word helper, replacing the previous value.
-            Me.m_ProcessedPagesCounter = nWord.m_ProcessedPagesCounter
+            Me.m_ProcessedPagesCounter = wordFile.m_ProcessedPagesCounter
         End If
         Return rc
     End Function
@@ -190,9 +190,9 @@ Class CMessageProcessor : Inherits CCommon
             Return Nothing
         End If
         ' Leaves room for entities, e.g. a 100-character string starts with capacity 124.
-        Dim nSB As New StringBuilder(Convert.ToInt32(s.Length * 1.2 + 4))
+        Dim sb As New StringBuilder(Convert.ToInt32(s.Length * 1.2 + 4))
         Dim ch As Char
-        With nSB
+        With sb
             For Each ch In s
                 Select Case ch
                     Case "<"
@@ -219,8 +219,8 @@ Class CMessageProcessor : Inherits CCommon
                         ' Characters 160 to 255 become decimal entities, e.g. "é" (233) becomes
                         ' "&#233;". Characters from 256 up, and those below 160 other than the
                         ' five above, are copied unchanged.
-                        If If(ch >= Convert.ToChar(160), True, False) And
-                           If(ch < Convert.ToChar(256), True, False) Then
+                        If ch >= Convert.ToChar(160) And
+                           ch < Convert.ToChar(256) Then
                             'encode high symbols
                             .Append("&#")
                             .Append(Convert.ToInt16(ch).ToString(Globalization.CultureInfo.InvariantCulture))
@@ -231,7 +231,7 @@ Class CMessageProcessor : Inherits CCommon
                 End Select
             Next
         End With
-        Return nSB.ToString
+        Return sb.ToString
     End Function
 
     Public Function MSG2MHT(ByVal mail As Rebex.Mail.MailMessage, ByVal sOutMHT As String) As Boolean
@@ -282,7 +282,7 @@ Class CMessageProcessor : Inherits CCommon
 
     Public Function PrintMessageFile(ByVal sMsgFile As String) As Boolean
         SpannedMsgToLog("PrintMessageFile() begins")
-        Dim rc As Boolean = False '6. Function result 
+        Dim rc As Boolean = False 'Function result 
         Dim objDoc As Object = Nothing 'Document 
         Dim objApp As Object = Nothing 'Outlook COM server reference object
         Dim Printer As New CPrinterInfo 'class for work in printer infromation
@@ -292,15 +292,15 @@ Class CMessageProcessor : Inherits CCommon
         Dim sMsgHeader As String
         Select Case m_nMSGHeader
             Case HeaderUsage.SaveToTXTFile
-                '5. Create message header store variable
+                'Create message header store variable
                 sMsgHeader = GetMessageFileHeader(sMsgFile)
-                '4. Put header text to output file
+                'Put header text to output file
                 Header2File(sMsgFile, sMsgHeader)
         End Select
 
         'check ext of message file
         If 0 = GetFileExt(sMsgFile).ToLower.CompareTo(".eml") Then
-            '4. convert eml file to msg
+            'convert eml file to msg
             Dim sEML2MsgFile As String = CreateUnicueFileName(CombinePath(GetFileDirectory(sMsgFile), GetFileName(sMsgFile) & ".msg"))
             Dim rcConvert As Boolean = ConvertEML2MSG(sMsgFile, sEML2MsgFile)
             ' The source EML is removed whether or not the conversion succeeded. On failure the
@@ -314,7 +314,7 @@ Class CMessageProcessor : Inherits CCommon
 
         'set up printer
         Printer.SetDefaultPrinter(m_sPrinterName)
-        '1. Run Outlook COM Server
+        'Run Outlook COM Server
         Try
             'Create Outlook COM server instance
             m_bOlwaysCreateNewCOMServerInstance = False
@@ -326,15 +326,15 @@ Class CMessageProcessor : Inherits CCommon
         End Try
 
         Try
-            '7, 2. Open input MSG file
+            'Open input MSG file
             SpannedMsgToLog("PrintMessageFile(): Attempt to open file '" & sMsgFile & "'.")
             ' Takes the major part of the Outlook version string before the first "." or ",", e.g.
             ' "12.0.6425.1000" gives "12". Versions below 12 open the file with
             ' CreateItemFromTemplate, others with Session.OpenSharedItem. A version string with no
             ' separator throws here, and the Catch below releases Outlook and restores the
             ' printer.
-            Dim nVesrsion As Object = objApp.Version.Substring(0, objApp.Version.IndexOfAny(New Char() {".", ","}))
-            If Convert.ToInt32(nVesrsion) < 12 Then
+            Dim sVersion As String = objApp.Version.Substring(0, objApp.Version.IndexOfAny(New Char() {".", ","}))
+            If Convert.ToInt32(sVersion) < 12 Then
                 objDoc = objApp.CreateItemFromTemplate(sMsgFile)
             Else
                 objDoc = objApp.Session.OpenSharedItem(sMsgFile)
@@ -353,8 +353,8 @@ Class CMessageProcessor : Inherits CCommon
             If System.Runtime.InteropServices.Marshal.IsComObject(objDoc) Then
                 SpannedMsgToLog("PrintMessageFile(): Document is loaded: '" & sMsgFile & "'.")
                 'Print specified copies count
-                For sCopyIndex As Integer = 1 To m_nCopiesToPrint
-                    '8. Print the document
+                For nCopyIndex As Integer = 1 To m_nCopiesToPrint
+                    'Print the document
                     SpannedMsgToLog("PrintMessageFile(): Attempt to print MSG file.")
                     objDoc.PrintOut()
                     ' Counts one per PrintOut call, i.e. per copy, not per physical page.
@@ -370,11 +370,11 @@ Class CMessageProcessor : Inherits CCommon
         ' Kept in its own Try so that the Outlook release and the printer restore below still run
         ' if closing fails.
         Try
-            '9. Close msg file
+            'Close msg file
             SpannedMsgToLog("PrintMessageFile(): try close Outlook document.")
             objDoc.Close(olDiscard)
 
-            '10. Release msg file
+            'Release msg file
             System.Runtime.InteropServices.Marshal.FinalReleaseComObject(objDoc)
         Catch ex As Exception 'Processing exception
             ErrorMsgToLog("PrintMessageFile(): Outlook message closing failed! Exception message: '" & ex.Message & "'.")
@@ -395,11 +395,11 @@ Class CMessageProcessor : Inherits CCommon
         End If
 
         Try
-            '1. Load message
+            'Load message
             Dim message As New Rebex.Mail.MailMessage
             message.Load(sSrcFile)
 
-            '5. Saving message header into TXT file
+            'Saving message header into TXT file
             Dim sHeader As String = ""
             ' A header for PutToMailMessage is only used by the "doc" format. The other formats
             ' ignore sHeader.
@@ -418,14 +418,14 @@ Class CMessageProcessor : Inherits CCommon
             'put file name into out files list
             Me.m_saOutFilesList.Add(sMsgFile)
 
-            '12. Saving attachment files
+            'Saving attachment files
             If Me.m_bSplitAttachment Then
                 'Save message attachments if necessary
                 For Each attach As Rebex.Mail.Attachment In message.Attachments
                     ' Path.GetFileName drops any directory part of the attachment name, so every
                     ' attachment lands directly in the output folder.
-                    Dim nSourceAttachFilePath As String = CombinePath(m_sOutFolder, System.IO.Path.GetFileName(ClearFileName(attach.FileName)))
-                    Dim sOutAttachFile As String = CreateUnicueFileName(nSourceAttachFilePath)
+                    Dim sAttachFilePath As String = CombinePath(m_sOutFolder, System.IO.Path.GetFileName(ClearFileName(attach.FileName)))
+                    Dim sOutAttachFile As String = CreateUnicueFileName(sAttachFilePath)
                     attach.Save(sOutAttachFile)
                     'put file name into out files list
                     Me.m_saOutFilesList.Add(sOutAttachFile)
@@ -436,11 +436,11 @@ Class CMessageProcessor : Inherits CCommon
             ' sOutMsgFmt exactly as given. Any other format falls through and returns False.
             Select Case sOutMsgFmt.ToLower
                 Case "msg"
-                    '2. Convert mail to MSG format
+                    'Convert mail to MSG format
                     Return Message2MSG(message, sMsgFile, False)
 
                 Case "mht"
-                    '2. Convert mail to MHT format
+                    'Convert mail to MHT format
                     Return MSG2MHT(message, sMsgFile)
 
                 Case "html"
@@ -451,7 +451,7 @@ Class CMessageProcessor : Inherits CCommon
                         GoTo skip
                     End If
 
-                    '7. Store message text into output HTML file
+                    'Store message text into output HTML file
                     Dim sw As StreamWriter 'stream object
                     'create and open output HTML file stream
                     sw = New StreamWriter(sMsgFile, False, System.Text.Encoding.UTF8)
@@ -469,7 +469,7 @@ Class CMessageProcessor : Inherits CCommon
                         ' False.
                         GoTo skip
                     End If
-                    '7. Store message text into output TXT file
+                    'Store message text into output TXT file
                     Dim sw As StreamWriter 'stream object
                     'create and open output TXT file stream
                     sw = New StreamWriter(sMsgFile, False, System.Text.Encoding.UTF8)
@@ -561,13 +561,13 @@ skip:
                 Continue For
             End If
 
-            '5. Saving message header
+            'Saving message header
             Dim sMsgHeader As String
             Select Case m_nMSGHeader
                 Case HeaderUsage.SaveToTXTFile
-                    '3. Create message header
+                    'Create message header
                     sMsgHeader = GetMessageFileHeader(SrcMsgFile)
-                    '4. Put header text to output file
+                    'Put header text to output file
                     Header2File(SrcMsgFile, sMsgHeader)
             End Select
 
@@ -639,8 +639,8 @@ skip:
                 rc &= "Attachments: "
             End If
             For i = 0 To nCnt - 1
-                Dim nAttachment As Rebex.Mail.Attachment = msg.Attachments.Item(i)
-                rc &= nAttachment.FileName
+                Dim attach As Rebex.Mail.Attachment = msg.Attachments.Item(i)
+                rc &= attach.FileName
                 If i < nCnt - 1 Then
                     rc &= "; "
                 End If
