@@ -68,23 +68,23 @@ Friend Class CXLSProcessor
     Public Function XLSHelperLoadCMD() As Boolean
         ' Index 0 of GetCommandLineArgs is the executable path, so the action is at 1 and the
         ' values in the listings below start at index 2.
-        Dim bRes As Boolean = False, sEnvVars() As String = System.Environment.GetCommandLineArgs()
+        Dim bRes As Boolean = False, sCmdArgs() As String = System.Environment.GetCommandLineArgs()
         Dim nMinimumCMDArgs As Int32
         ' Logging stays off until the log path argument is parsed, so argument errors reach
         ' only the console.
         SetLogFilePath("no")
-        If sEnvVars.Length < 2 Then
+        If sCmdArgs.Length < 2 Then
             '// There are insufficient quantity of command arguments
             MsgToConsole("XLSHelperLoadCMD(): Not enough quantity of arguments error!")
             Return False
         End If
-        m_sHelperAction = sEnvVars.GetValue(1).ToString.ToLower
+        m_sHelperAction = sCmdArgs(1).ToLower
         If m_sHelperAction = m_sPRINT Then
             '// check quantity of command string arguments
             nMinimumCMDArgs = 10
-            If sEnvVars.Length < nMinimumCMDArgs Then
+            If sCmdArgs.Length < nMinimumCMDArgs Then
                 '// There are insufficient quantity of command arguments
-                MsgToConsole("XLSHelperLoadCMD(): Not enough quantity of arguments error! Recieved only " & sEnvVars.Length & " of " & nMinimumCMDArgs & ".")
+                MsgToConsole("XLSHelperLoadCMD(): Not enough quantity of arguments error! Recieved only " & sCmdArgs.Length & " of " & nMinimumCMDArgs & ".")
                 Return False
             End If
             '// We have to read:
@@ -96,14 +96,14 @@ Friend Class CXLSProcessor
             '// 4 - e.g. (range of worksheets to print) "1,Finance,Project Cost,Mark-up"
             '// 5 - e.g. (ranges to print) "1-5,22-32,9"
             '// 6 - e.g. (worksheet zoom / fit) "fit-width|fit-height|fit-to-page|100"
-            m_sSRCFile = sEnvVars.GetValue(2)
-            m_sPrinterName = sEnvVars.GetValue(3)
-            m_nCopiesToPrint = Convert.ToInt32(sEnvVars.GetValue(4))
+            m_sSRCFile = sCmdArgs(2)
+            m_sPrinterName = sCmdArgs(3)
+            m_nCopiesToPrint = Convert.ToInt32(sCmdArgs(4))
             ' Any nonzero integer means True; text that is not a number throws here, out of
             ' this function.
-            m_bCollatePrintedCopies = Convert.ToBoolean(Convert.ToInt32(sEnvVars.GetValue(5)))
+            m_bCollatePrintedCopies = Convert.ToBoolean(Convert.ToInt32(sCmdArgs(5)))
             ' The sheet list is lower-cased before use; "default" means the active sheet only.
-            Dim sWSName As String = sEnvVars.GetValue(6).ToString.ToLower
+            Dim sWSName As String = sCmdArgs(6).ToLower
             If sWSName = "default" Then
                 m_bPrintDefaultWSOnly = True
             Else
@@ -111,8 +111,8 @@ Friend Class CXLSProcessor
                 m_WSheetsRangeToPrint.Add(sWSName)
                 m_sWSheetsNamesToPrint = sWSName
             End If
-            m_PagesRange.Add(sEnvVars.GetValue(7))
-            Dim sZoom As String = sEnvVars.GetValue(8).ToString.ToLower
+            m_PagesRange.Add(sCmdArgs(7))
+            Dim sZoom As String = sCmdArgs(8).ToLower
             Select Case sZoom
                 Case "fit-width"
                     m_nWSZoom = EFit.fitWidth
@@ -128,13 +128,13 @@ Friend Class CXLSProcessor
                         m_nWSZoom = 100
                     End Try
             End Select
-            SetLogFilePath(sEnvVars.GetValue(9).ToString.ToLower)
+            SetLogFilePath(sCmdArgs(9).ToLower)
             Try
                 Dim cpi As New CPrinterInfo
-                Dim sPrName As String = cpi.GetPrinterDriverName(m_sPrinterName).ToLower
+                Dim sDriverName As String = cpi.GetPrinterDriverName(m_sPrinterName).ToLower
                 ' Every value other than 100 is replaced, including the three negative fit
                 ' modes.
-                If sPrName.Contains("universal document converter") And m_nWSZoom <> 100 Then
+                If sDriverName.Contains("universal document converter") And m_nWSZoom <> 100 Then
                     '// Note that Universal Document Converter 6.5 supports worksheet fit to page feature
                     '// but it doesn't support the zooming factor processing beyond the OS OpenXML API
                     '// Thus we timely interrupt the recreation of any worksheet Page Layout -> Scale to Fit -> Adjust to: "Fit All Columns on One Page"
@@ -149,9 +149,9 @@ Friend Class CXLSProcessor
         ElseIf m_sHelperAction = m_sCONVERT Then
             '// check quantity of command string arguments
             nMinimumCMDArgs = 8
-            If sEnvVars.Length < nMinimumCMDArgs Then
+            If sCmdArgs.Length < nMinimumCMDArgs Then
                 '// There are insufficient quantity of command arguments
-                MsgToConsole("XLSHelperLoadCMD(): Not enough quantity of arguments error! Recieved only " & sEnvVars.Length & " of " & nMinimumCMDArgs & ".")
+                MsgToConsole("XLSHelperLoadCMD(): Not enough quantity of arguments error! Recieved only " & sCmdArgs.Length & " of " & nMinimumCMDArgs & ".")
                 Return False
             End If
             '// We have to read:
@@ -162,12 +162,12 @@ Friend Class CXLSProcessor
             '// 4 - e.g. (path to output file) "C:\Users\Public\Documents\myXPSfile.*" or "C:\Users\Public\Documents\myXPSfile.xps"
             '// 5 - Overwrite existing file flag (either to overwrite existing yet existing file or modify its name in order to avoid overwrite) 1 - true, 0 - false
             '// 6 - log file configuration C:\myLOGpath, "no" - no logging, "ANY Other" - default log management with default log directory
-            m_sSRCFile = sEnvVars.GetValue(2)
-            m_sOutputFMT = sEnvVars.GetValue(3).ToLower
-            m_PagesRange.Add(sEnvVars.GetValue(4))
-            m_sOutputFilePath = sEnvVars.GetValue(5)
-            m_bOwervriteExistingFile = Convert.ToBoolean(Convert.ToInt32(sEnvVars.GetValue(6)))
-            SetLogFilePath(sEnvVars.GetValue(7).ToString.ToLower)
+            m_sSRCFile = sCmdArgs(2)
+            m_sOutputFMT = sCmdArgs(3).ToLower
+            m_PagesRange.Add(sCmdArgs(4))
+            m_sOutputFilePath = sCmdArgs(5)
+            m_bOwervriteExistingFile = Convert.ToBoolean(Convert.ToInt32(sCmdArgs(6)))
+            SetLogFilePath(sCmdArgs(7).ToLower)
             bRes = True
         End If
         ' An action other than print or convert also reaches here, with bRes still False.
@@ -179,7 +179,7 @@ Friend Class CXLSProcessor
     ''' This takes Object because Excel is late-bound; it is handed to GetCOMServerObject as the
     ''' quit callback.
     ''' </summary>
-    Public Overloads Function ExcelQuit(ByVal x As Object) As Boolean
+    Public Function ExcelQuit(ByVal x As Object) As Boolean
         x.Quit()
         SpannedMsgToLog("ExcelQuit() function succeed.")
         Return True
@@ -218,7 +218,7 @@ Friend Class CXLSProcessor
             Return False
         End Try
         ' Late-bound Excel calls run under en-US from here on; every return after this point
-        ' restores saveCulture, as the exits at 234 and 259 do.
+        ' restores saveCulture.
         Dim saveCulture As CultureInfo = Thread.CurrentThread.CurrentCulture
         ' Set the application culture.
         Thread.CurrentThread.CurrentCulture = New CultureInfo("en-US")
@@ -475,9 +475,9 @@ Friend Class CXLSProcessor
             Case "xps"
                 nOutFmt = XlFixedFormatType.xlTypeXPS
             Case "xls"
-                nOutFmt = 56 '// XlFileFormat.xlExcel8
+                nOutFmt = XlFixedFormatType.xlTypeXLS '// XlFileFormat.xlExcel8
             Case "xlsx"
-                nOutFmt = 51 '// XlFileFormat.xlOpenXMLWorkbook
+                nOutFmt = XlFixedFormatType.xlTypeXLSX '// XlFileFormat.xlOpenXMLWorkbook
             Case Else
                 SpannedMsgToLog("  ExportExcelFile(): Unknown output format '" & m_sOutputFMT & "'!")
                 Return False
