@@ -21,7 +21,7 @@ Public Class CCommon
     ''' </summary>
     Public m_bOlwaysCreateNewCOMServerInstance As Boolean = True
 
-    Public Delegate Function COMServerQuit(ByVal x As Object) As Boolean
+    Public Delegate Function COMServerQuit(ByVal oApp As Object) As Boolean
     Public Enum iCOMServerCreationStatus
         nGetObject
         nCreateObject

@@ -80,7 +80,7 @@ namespace OneNoteHelper
         /// <summary>
         /// Quit callback passed to GetCOMServerObject; it only logs and reports success.
         /// </summary>
-        public bool OneNoteQuit(object x)
+        public bool OneNoteQuit(object oApp)
         {
             SpannedMsgToLog("OneNoteQuit() function succeed.");
             return true;

@@ -94,10 +94,10 @@ Class CMessageProcessor : Inherits CCommon
         Return True
     End Function
 
-    Public Function OutlookQuit(ByVal x As Object) As Boolean
+    Public Function OutlookQuit(ByVal oApp As Object) As Boolean
         ' Late-bound call on the Outlook application object, handed to GetCOMServerObject as its
         ' quit delegate.
-        x.Quit()
+        oApp.Quit()
         SpannedMsgToLog("OutlookQuit() function succeed.")
         Return True
     End Function

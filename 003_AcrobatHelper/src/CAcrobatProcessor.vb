@@ -80,9 +80,9 @@ Friend Class CAcrobatProcessor
     ''' <summary>
     ''' Quit Acrobat
     ''' </summary>
-    Public Function AcrobatQuit(ByVal x As Object) As Boolean
-        ' The call is late bound, so it fails at run time if x has no Exit method.
-        x.Exit()
+    Public Function AcrobatQuit(ByVal oApp As Object) As Boolean
+        ' The call is late bound, so it fails at run time if oApp has no Exit method.
+        oApp.Exit()
         SpannedMsgToLog("AcrobatQuit() function succeed.")
         Return True
     End Function

@@ -139,9 +139,9 @@ Class CWordProcessor
     ''' Given to GetCOMServerObject as the quit callback. It always returns True, and a failing
     ''' Quit() reaches the caller as an exception.
     ''' </summary>
-    Public Function WordQuit(ByVal x As Object) As Boolean
+    Public Function WordQuit(ByVal oApp As Object) As Boolean
 
-        x.Quit()
+        oApp.Quit()
         SpannedMsgToLog("WordQuit() function succeed.")
         WordQuit = True
 

@@ -179,8 +179,8 @@ Friend Class CXLSProcessor
     ''' This takes Object because Excel is late-bound; it is handed to GetCOMServerObject as the
     ''' quit callback.
     ''' </summary>
-    Public Function ExcelQuit(ByVal x As Object) As Boolean
-        x.Quit()
+    Public Function ExcelQuit(ByVal oApp As Object) As Boolean
+        oApp.Quit()
         SpannedMsgToLog("ExcelQuit() function succeed.")
         Return True
     End Function
